@@ -134,7 +134,7 @@ Public Class TransferDataLogReport
 
             selectSql = "Drop Table If Exists " & resultTableName & ";"
             dbUtil.sqlExecute(selectSql, objCnn)
-            selectSql = "Create Table If Not Exists " & resultTableName & " (ProductLevelID int NOT NULL, ProductLevelCode varchar(20) NULL,  ProductLevelName varchar(50) NULL, ProductLevelOrder int NOT NULL, ExportDate date NULL,  CloseLastSessionDateTime datetime NULL, NoExportData int NOT NULL, LastExportDateTime datetime NULL,  ExportToShopID int NOT NULL, DataType int NOT NULL); "
+            selectSql = "Create Table If Not Exists " & resultTableName & " (ProductLevelID int NOT NULL, ProductLevelCode varchar(20) NULL,  ProductLevelName varchar(50) NULL, ProductLevelOrder int NOT NULL, ExportDate date NULL,  CloseLastSessionDateTime datetime NULL, NoExportData int NULL, LastExportDateTime datetime NULL,  ExportToShopID int NULL, DataType int NULL); "
             dbUtil.sqlExecute(selectSql, objCnn)
             selectSql = "ALTER TABLE " & resultTableName & " ADD INDEX  ExportDataDateIndex (ExportDate, ProductLevelID);"
             dbUtil.sqlExecute(selectSql, objCnn)

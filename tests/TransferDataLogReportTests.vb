@@ -3,7 +3,7 @@ Imports MySqlConnector
 Imports POSMySQL.POSControl
 Imports Xunit
 
-' Runs beside the server of tests/mariadb.sh; one class, so the tests take the database in turn.
+' Runs beside the server of tests/mariadb.sh, in its default strict sql_mode; one class, so the tests take the database in turn.
 Public Class TransferDataLogReportTests
     Private ReadOnly dbUtil As New CDBUtil
 
@@ -36,8 +36,8 @@ Public Class TransferDataLogReportTests
             Assert.Equal(1, rows(0)("ExportToShopID"))
             Assert.Equal(12, rows(0)("DataType"))
             Assert.Equal(#12/1/2026 10:00:00 PM#, rows(0)("CloseLastSessionDateTime"))
-            Assert.Equal(0, rows(1)("NoExportData"))
-            Assert.Equal(0, rows(2)("NoExportData"))
+            Assert.Equal({DBNull.Value, DBNull.Value, DBNull.Value}, {rows(1)("NoExportData"), rows(1)("ExportToShopID"), rows(1)("DataType")})
+            Assert.Equal(DBNull.Value, rows(2)("NoExportData"))
             Assert.Equal(DBNull.Value, rows(2)("CloseLastSessionDateTime"))
             Assert.Empty(dbUtil.List("Show Tables Where Tables_in_pos Like '%7'", cnn).Select("Tables_in_pos <> 'Report7'"))
         End Using

@@ -1,6 +1,6 @@
 #!/usr/bin/env bash
 # Runs the command given to it beside a throwaway MariaDB server on 127.0.0.1:3307,
-# in non-strict sql_mode, with database pos holding src/Schema.sql; BELTERIA_DB points at it.
+# in its default strict sql_mode, with database pos holding src/Schema.sql; BELTERIA_DB points at it.
 set -eu
 root=$(cd "$(dirname "$0")/.." && pwd)
 if ! command -v mariadbd >/dev/null; then
@@ -10,7 +10,7 @@ fi
 data=$(mktemp -d)
 mariadb-install-db --no-defaults --datadir="$data" >/dev/null
 mariadbd --no-defaults --user=root --skip-grant-tables --datadir="$data" --socket="$data/sock" \
-    --bind-address=127.0.0.1 --port=3307 --sql-mode=NO_ENGINE_SUBSTITUTION >"$data/log" 2>&1 &
+    --bind-address=127.0.0.1 --port=3307 >"$data/log" 2>&1 &
 pid=$!
 trap 'kill $pid; wait $pid; rm -rf "$data"' EXIT
 for _ in $(seq 60); do
